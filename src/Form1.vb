@@ -191,7 +191,7 @@ Public Class Form1
     End Function
     Public Function Cambiar_char(ByRef cadena As String)
         Dim sw As String = cadena
-        Replace(
+        sw = Replace(
                Replace(
                Replace(
                Replace(
@@ -421,7 +421,7 @@ Public Class Form1
         archivo.WriteLine(vbTab & vbTab & vbTab & vbTab & vbTab & "<InstrId>R" & String.Format("{0:00}", gnINSTALACION) & String.Format("{0:00}", codemp) & numero_rec & "</InstrId>")
         archivo.WriteLine(vbTab & vbTab & vbTab & vbTab & vbTab & "<EndToEndId>R" & String.Format("{0:00}", gnINSTALACION) & String.Format("{0:00}", codemp) & numero_rec & "</EndToEndId>")
         archivo.WriteLine(vbTab & vbTab & vbTab & vbTab & "</PmtId>")
-        archivo.WriteLine(vbTab & vbTab & vbTab & vbTab & "<InstdAmt Ccy=""EUR"">" & Replace(importe_rec.ToString("##,##.00"), ",", ".") & "</InstdAmt>")
+        archivo.WriteLine(vbTab & vbTab & vbTab & vbTab & "<InstdAmt Ccy=""EUR"">" & Replace(importe_rec.ToString("###0.00"), ",", ".") & "</InstdAmt>")
 
         archivo.WriteLine(vbTab & vbTab & vbTab & vbTab & "<DrctDbtTx>")
         archivo.WriteLine(vbTab & vbTab & vbTab & vbTab & vbTab & "<MndtRltdInf>")
