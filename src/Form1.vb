@@ -95,18 +95,18 @@ Public Class Form1
         '--Ejecutamos la sql
         obdr = cmd.ExecuteReader()
         Try
-            ' The result of Read is not checked; with no matching row the Item calls throw and the
-            ' catch shows ERROR.
+            ' The result of Read is not checked; with no matching row or a null column the Item calls
+            ' or CDec throw, and the catch shows ERROR and clears codpais so that no file is written.
             obdr.Read()
 
             codpais = obdr.Item("CODPAIS")
             ' Zero-padding to fixed widths, as with a numeric CODBANCO of 49 becoming 0049, keeps
             ' the IBAN parts at 2+2+4+4+2+10 characters, the 24 of a Spanish IBAN.
-            codbanco = String.Format("{0:0000}", obdr.Item("CODBANCO"))
-            cuenta = String.Format("{0:0000000000}", obdr.Item("CUENTA"))
-            codagencia = String.Format("{0:0000}", obdr.Item("CODAGENCIA"))
-            dc = String.Format("{0:00}", obdr.Item("DC"))
-            sufijo_emp = String.Format("{0:000}", obdr.Item("SUFIJO"))
+            codbanco = String.Format("{0:0000}", CDec(obdr.Item("CODBANCO")))
+            cuenta = String.Format("{0:0000000000}", CDec(obdr.Item("CUENTA")))
+            codagencia = String.Format("{0:0000}", CDec(obdr.Item("CODAGENCIA")))
+            dc = String.Format("{0:00}", CDec(obdr.Item("DC")))
+            sufijo_emp = String.Format("{0:000}", CDec(obdr.Item("SUFIJO")))
             letras_emp = obdr.Item("LETRAS")
             ' A null control pair is written as 00 instead of failing the Format call.
             If IsDBNull(obdr.Item("CODCONTROL")) Then
@@ -117,6 +117,7 @@ Public Class Form1
 
 
         Catch ex As Exception
+            codpais = ""
             MsgBox("ERROR")
 
         End Try
@@ -150,11 +151,10 @@ Public Class Form1
             swift = obdr.Item("SWIFT")
 
         Catch ex As Exception
-            ' The fields keep values from an earlier run, so this message only appears while one
-            ' of them is still empty.
-            If nombre = "" Or nif = "" Or direccion = "" Or poblacion = "" Or codPostal = "" Then
-                MsgBox("NO HAY REGISTROS DISPONIBLES")
-            End If
+            ' A missing company or a null column clears nombre, so no file is written with the
+            ' values of an earlier run.
+            nombre = ""
+            MsgBox("NO HAY REGISTROS DISPONIBLES")
 
         End Try
         obcn.Close()
@@ -475,8 +475,8 @@ Public Class Form1
         fecha_actual = Date.Today.ToString("yyyy-MM-ddThh:mm:ss")
         fecha_sin_hora = Date.Today.ToString("yyyy-MM-dd")
 
-        ' Only an empty company code is rejected here; folder and file name are not checked before
-        ' the file is created.
+        ' An empty company code is rejected here, and a company or bank account that could not be
+        ' read below; folder and file name are not checked before the file is created.
         If codigo_empresa.Text = "" Then
             MsgBox("EL CAMPO NO PUEDE ESTAR VACIO")
             Exit Sub
@@ -487,6 +487,7 @@ Public Class Form1
         ' the form fields.
         Consultar_Persona(codigo_empresa.Text, gnINSTALACION)
         Consultar_Banco(codigo_empresa.Text, gnINSTALACION)
+        If nombre = "" Or codpais = "" Then Exit Sub
         Suma(codigo_empresa.Text, gnINSTALACION)
         Cabecera()
         Recibos(codigo_empresa.Text, gnINSTALACION)
