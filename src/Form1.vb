@@ -179,11 +179,12 @@ Public Class Form1
         obdr = cmd.ExecuteReader()
         Try
             obdr.Read()
-            ' With no receipts SUM returns NULL and the assignment to a Double throws; the catch
-            ' shows ERROR, and suma_total and contar keep their earlier values.
-            suma_total = obdr.Item("TOTAL_IMPORTE")
+            ' With no receipts SUM returns NULL and the assignment to a Double throws once contar
+            ' holds the count; the catch sets suma_total to 0 and shows ERROR.
             contar = obdr.Item("NUMERO_RECIBOS")
+            suma_total = obdr.Item("TOTAL_IMPORTE")
         Catch ex As Exception
+            suma_total = 0
             MsgBox("ERROR")
 
         End Try
@@ -235,7 +236,12 @@ Public Class Form1
                 ' Each row overwrites the shared fields before Recibos_Bucle writes them, so every
                 ' field a transaction uses must be set above the call.
                 While obdr.Read()
-                    importe_rec = obdr.Item("IMPORTE")
+                    ' A null amount is 0, as SUM and COUNT in Suma take it for NbOfTxs and CtrlSum.
+                    If IsDBNull(obdr.Item("IMPORTE")) Then
+                        importe_rec = 0
+                    Else
+                        importe_rec = obdr.Item("IMPORTE")
+                    End If
 
                     ' Null text columns become a single space so the concatenations in
                     ' Recibos_Bucle still get a string.
