@@ -188,6 +188,7 @@ Public Class Form1
             MsgBox("ERROR")
 
         End Try
+        obcn.Close()
         Return (suma_total & contar)
     End Function
     Public Function Cambiar_char(ByRef cadena As String)
