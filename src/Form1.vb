@@ -479,7 +479,7 @@ Public Class Form1
         fechasolo = DateTimePicker1.Value.Date.ToString("yyyyMMdd")
         ' ReqdColltnDt needs the ISO yyyy-MM-dd form.
         fecha_cobro = DateTimePicker1.Value.Date.ToString("yyyy-MM-dd")
-        fecha_actual = Date.Today.ToString("yyyy-MM-ddThh:mm:ss")
+        fecha_actual = Date.Now.ToString("yyyy-MM-ddTHH:mm:ss")
         fecha_sin_hora = Date.Today.ToString("yyyy-MM-dd")
 
         ' An empty company code is rejected here, and a company or bank account that could not be
