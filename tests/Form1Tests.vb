@@ -27,19 +27,19 @@ Public Class Form1Tests
         Directory.Delete(carpeta, True)
     End Sub
 
-    Private Sub Ejecutar(sql As String, ParamArray valores() As Object)
+    Private Function Ejecutar(sql As String, ParamArray valores() As Object) As Object
         Using conexion As New NpgsqlConnection(Generar.oradb)
             conexion.Open()
             Using cmd As New NpgsqlCommand(sql, conexion)
                 For Each valor In valores
                     cmd.Parameters.Add(New NpgsqlParameter() With {.Value = If(valor, DBNull.Value)})
                 Next
-                cmd.ExecuteNonQuery()
+                Return cmd.ExecuteScalar()
             End Using
         End Using
-    End Sub
+    End Function
 
-    ''' <summary>Company 71 with its bank account and subscribers 7101 (Ñ, accented capitals) and 7102.</summary>
+    ''' <summary>Company 71 with its bank account and subscribers 7101 (Ñ, accented capitals, &amp;) and 7102.</summary>
     Private Sub PonerEmpresa()
         Ejecutar("DELETE FROM RECIBOS WHERE CODEMPRESA = 71")
         Ejecutar("DELETE FROM ABONADOS WHERE CODIGO IN (7101, 7102)")
@@ -47,14 +47,14 @@ Public Class Form1Tests
         Ejecutar("DELETE FROM CUENTASBANCARIAS WHERE BANCOID = 7100")
         Ejecutar("INSERT INTO CUENTASBANCARIAS VALUES ($1, $2, $3, $4, $5, $6, $7)", 7100, "ES", 91, 49, 1234, 56, 1234567890L)
         Ejecutar("INSERT INTO EMPRESAS VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11)",
-                 71, 1, "PEÑA ÁGUILA", "B12345678", "C/ MAYOR 1", "MADRID", "28001", "BSCHESMMXXX", 7100, 1, "PA")
+                 71, 1, "PEÑA & ÁGUILA", "B12345678", "C/ MAYOR 1", "MADRID", "28001", "BSCHESMMXXX", 7100, 1, "PA")
         Ejecutar("INSERT INTO ABONADOS VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15)",
-                 7101, 1, "JOSÉ", "NÚÑEZ", "C/ SOL 2", "28002", "MÓSTOLES", "12345678Z", 21, 2100, 1, 2, 987654321, "M1", Nothing)
+                 7101, 1, "JOSÉ", "NÚÑEZ & GIL", "C/ SOL 2", "28002", "MÓSTOLES", "12345678Z", 21, 2100, 1, 2, 987654321, "M1", Nothing)
         Ejecutar("INSERT INTO ABONADOS VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15)",
                  7102, 1, "ANA", "LOPEZ", "C/ LUNA 3", "28003", "GETAFE", "87654321X", 30, 30, 40, 5, 111, "M2", Nothing)
     End Sub
 
-    Private Sub PonerRecibo(numero As String, abonado As Integer, fecha As Date, importe As Decimal, descripcion As String)
+    Private Sub PonerRecibo(numero As String, abonado As Integer, fecha As Date, importe As Decimal?, descripcion As String)
         Ejecutar("INSERT INTO RECIBOS VALUES ($1, $2, $3, $4, $5, $6, $7)", numero, 71, 1, abonado, fecha, importe, descripcion)
     End Sub
 
@@ -99,9 +99,13 @@ Public Class Form1Tests
         PonerRecibo("AB0002", 7102, fechaCobro, 0.75D, Nothing)
         PonerRecibo("AB0003", 7102, fechaCobro.AddDays(1), 9.99D, "OTRO DIA")
 
+        Dim conexiones = "SELECT count(*) FROM pg_stat_activity WHERE datname = current_database()"
+        Dim abiertas = Ejecutar(conexiones)
         Dim doc = XDocument.Load(PulsarGenerar("71", fechaCobro))
 
         Assert.Equal({"Fichero Creado"}, mensajes)
+        ' Each query gives its connection back, so the run leaves none open.
+        Assert.Equal(abiertas, Ejecutar(conexiones))
         Assert.Equal("PRE017120310314", doc.Descendants(ns + "MsgId").Single().Value)
         Assert.Equal("2", doc.Descendants(ns + "NbOfTxs").Single().Value)
         Assert.Equal("1235.25", doc.Descendants(ns + "CtrlSum").Single().Value)
@@ -110,7 +114,7 @@ Public Class Form1Tests
         Dim transacciones = doc.Descendants(ns + "DrctDbtTxInf").Select(
             Function(t) String.Join("|", t.Element(ns + "InstdAmt").Value, t.Descendants(ns + "IBAN").Single().Value,
                                     t.Descendants(ns + "MndtId").Single().Value, t.Element(ns + "Dbtr").Element(ns + "Nm").Value))
-        Assert.Equal({"1234.50|ES2121000001020987654321|PA0000007101" & Space(23) & "|NUNEZ,JOSE",
+        Assert.Equal({"1234.50|ES2121000001020987654321|PA0000007101" & Space(23) & "|NUNEZ & GIL,JOSE",
                       "0.75|ES3000300040050000000111|PA0000007102" & Space(23) & "|LOPEZ,ANA"}, transacciones)
     End Sub
 
@@ -121,18 +125,34 @@ Public Class Form1Tests
         Assert.Equal({"EL CAMPO NO PUEDE ESTAR VACIO"}, mensajes)
         Assert.False(File.Exists(fichero))
 
-        ' A company that is not in EMPRESAS; Cabecera then fails on the fields that no query set.
-        Ejecutar("DELETE FROM EMPRESAS WHERE CODEMPRESA = 72")
-        mensajes.Clear()
-        Record.Exception(Sub() PulsarGenerar("72", fechaCobro))
-        Assert.Equal("NO HAY REGISTROS DISPONIBLES", mensajes.First())
-
-        ' A date with no receipts: Suma shows ERROR and the file has no transactions.
+        ' A receipt with no amount is written as 0.00, as NbOfTxs and CtrlSum count it.
         PonerEmpresa()
+        PonerRecibo("AB0001", 7101, fechaCobro, Nothing, "SIN IMPORTE")
+        PonerRecibo("AB0002", 7102, fechaCobro, 2.5D, "CUOTA")
         mensajes.Clear()
         Dim doc = XDocument.Load(PulsarGenerar("71", fechaCobro))
+        Assert.Equal({"Fichero Creado"}, mensajes)
+        Assert.Equal({"0.00", "2.50"}, doc.Descendants(ns + "InstdAmt").Select(Function(i) i.Value))
+
+        ' Then a date with no receipts: Suma shows ERROR and the header counts none of the last run's.
+        mensajes.Clear()
+        fichero = PulsarGenerar("71", fechaCobro.AddDays(7))
+        doc = XDocument.Load(fichero)
+        File.Delete(fichero)
         Assert.Equal({"ERROR", "Fichero Creado"}, mensajes)
+        Assert.Equal({"0", "0.00"}, {doc.Descendants(ns + "NbOfTxs").Single().Value, doc.Descendants(ns + "CtrlSum").Single().Value})
         Assert.Empty(doc.Descendants(ns + "DrctDbtTxInf"))
+
+        ' Then a company that is not in EMPRESAS, and one whose bank account lacks a part: no file
+        ' is written with the last run's company or account.
+        Ejecutar("DELETE FROM EMPRESAS WHERE CODEMPRESA = 72")
+        mensajes.Clear()
+        Assert.False(File.Exists(PulsarGenerar("72", fechaCobro)))
+        Assert.Equal({"NO HAY REGISTROS DISPONIBLES", "ERROR"}, mensajes)
+        Ejecutar("UPDATE CUENTASBANCARIAS SET CUENTA = NULL WHERE BANCOID = 7100")
+        mensajes.Clear()
+        Assert.False(File.Exists(PulsarGenerar("71", fechaCobro.AddDays(7))))
+        Assert.Equal({"ERROR"}, mensajes)
     End Sub
 
     <Fact>
