@@ -56,7 +56,6 @@ Public Class Form1
         dialog.ShowNewFolderButton = True
         If dialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
             ruta.Text = dialog.SelectedPath
-            Dim root As System.Environment.SpecialFolder = dialog.RootFolder
         End If
     End Sub
     ''' <summary>
